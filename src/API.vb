@@ -3,9 +3,9 @@ Imports System.Runtime.InteropServices
 Public Class API
 
 #Region " Variables "
-    Private Declare Auto Function pfFindWindow Lib "user32" Alias "FindWindow" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
+    Private Declare Auto Function pfFindWindow Lib "user32" Alias "FindWindow" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpWindowName As String) As Integer
 
-    Private Declare Auto Function pfFindWindowEx Lib "user32" Alias "FindWindowEx" (ByVal hWnd1 As Integer, ByVal hWnd2 As Integer, ByVal lpsz1 As String, ByVal lpsz2 As String) As Integer
+    Private Declare Auto Function pfFindWindowEx Lib "user32" Alias "FindWindowEx" (ByVal hWnd1 As Integer, ByVal hWnd2 As Integer, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpsz1 As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpsz2 As String) As Integer
 
     Private Declare Auto Function pfGetParent Lib "user32.dll" Alias "GetParent" (ByVal hwnd As Integer) As Integer
 

@@ -207,6 +207,7 @@ Public Class API
 
 
     Enum _WM
+        WM_CHAR = &H102
         WM_CLOSE = &H10
         WM_COMMAND = &H111
         WM_LBUTTONDOWN = &H201

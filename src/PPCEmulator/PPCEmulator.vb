@@ -404,6 +404,13 @@ Public Class PPCEmulator
 
     Private Sub PPC_SENDKEYS(ByVal Keys As String)
 
+        ' Each character goes to the emulator window as WM_CHAR; with no window known nothing is sent.
+        If PPC_HWND > 0 Then
+            For Each c As Char In Keys
+                API.PostMessage(PPC_HWND, API._WM.WM_CHAR, AscW(c), 0)
+            Next
+        End If
+
     End Sub
 
     Private Sub PPC_SHUTDOWN(ByVal SaveState As Boolean)

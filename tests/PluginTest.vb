@@ -1,0 +1,126 @@
+' What the tests share: the run folder as the host sees it, the host with the plugin joined, and
+' the dialogs' answers queued in advance.
+Imports System.IO
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public MustInherit Class PluginTest
+    Implements IDisposable
+
+    Protected Const Title As String = "PPC_WINDOWNAME_684613987"
+    Protected Shared ReadOnly RunFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    Protected Const ConfigFile As String = "plugins/PPCEmulator/config.xml"
+    Protected Const StateFile As String = "plugins/PPCEmulator/saved_state.dess"
+    Protected Host As HostForm
+    Protected Plugin As CFPlugin
+    Private ReadOnly mConfig As String
+
+    Protected Sub New()
+        Directory.SetCurrentDirectory(RunFolder)
+        ' The plugin keeps its state under Application.StartupPath, which under vstest is the test
+        ' host's folder: its plugins folder is made a link to the run folder's.
+        Dim link As String = Path.Combine(Application.StartupPath, "plugins")
+        If Not Directory.Exists(link) Then Process.Start("ln", "-sfn """ & Path.GetFullPath("plugins") & """ """ & link & """").WaitForExit()
+        mConfig = File.ReadAllText(ConfigFile)
+        Directory.CreateDirectory("shared")
+        File.WriteAllText("boot.bin", "image")
+        Cleanup()
+    End Sub
+
+    Private Sub Cleanup()
+        For Each emulator As Process In Emulators()
+            emulator.Kill()
+            emulator.WaitForExit()
+        Next
+        File.Delete(StateFile)
+        CFDialog.Asked.Clear()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host?.Dispose()
+        Cleanup()
+        File.WriteAllText(ConfigFile, mConfig)
+    End Sub
+
+    ''' <summary>Sets config.xml fields, given as "NAME=value".</summary>
+    Protected Shared Sub Configure(ParamArray fields() As String)
+        Dim doc As New Xml.XmlDocument
+        doc.Load(ConfigFile)
+        For Each field As String In fields
+            Dim parts() As String = field.Split({"="c}, 2)
+            doc.SelectSingleNode("/APPCONFIG/" & parts(0)).InnerText = parts(1)
+        Next
+        doc.Save(ConfigFile)
+    End Sub
+
+    Protected Shared Function ConfigValue(ByVal name As String) As String
+        Dim doc As New Xml.XmlDocument
+        doc.Load(ConfigFile)
+        Return doc.SelectSingleNode("/APPCONFIG/" & name).InnerText
+    End Function
+
+    ''' <summary>Starts the host with the emulator stand-in set up, plus the fields given.</summary>
+    Protected Sub StartHost(ParamArray fields() As String)
+        Configure({"DEPATH=" & Path.GetFullPath("DeviceEmulator"), "COLDBOOT=" & Path.GetFullPath("boot.bin"), "SHAREDFOLDER=" & Path.GetFullPath("shared"), "SAVEONSHUTDOWN=False"}.Concat(fields).ToArray())
+        Host = New HostForm(True)
+        Host.Show()
+        Plugin = Host.Plugins.Single()
+    End Sub
+
+    Protected Shared Sub Answer(ParamArray answers() As String)
+        For Each text As String In answers
+            CFDialog.QueueAnswer(If(text = "No", DialogResult.Cancel, DialogResult.OK), If(text = "Yes", Nothing, text))
+        Next
+    End Sub
+
+    Protected Shared Function Asked(ByVal message As String) As Boolean
+        Dim doc As New Xml.XmlDocument
+        doc.Load("plugins/PPCEmulator/languages/English.xml")
+        Dim text As String = doc.SelectSingleNode("/APPLANG/" & message).InnerText
+        SyncLock CFDialog.Asked
+            Return CFDialog.Asked.Any(Function(q) q.StartsWith(text.Split("%"c)(0)))
+        End SyncLock
+    End Function
+
+    Protected Shared Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 10) As Boolean
+        Dim deadline As Date = Date.Now.AddSeconds(seconds)
+        Do Until condition()
+            If Date.Now > deadline Then Return False
+            Application.DoEvents()
+            Thread.Sleep(50)
+        Loop
+        Return True
+    End Function
+
+    Protected Shared Function Emulators() As Process()
+        Return Process.GetProcessesByName("DeviceEmulator")
+    End Function
+
+    ''' <summary>The emulator window once it stands in the plugin's panel.</summary>
+    Protected Function EmbeddedWindow() As Integer
+        Dim window As Integer
+        Assert.True(WaitFor(Function()
+                                window = New CF_PPC_Emulator.API().GetChildrenOfParent(Panel.Handle.ToInt32).Cast(Of Integer).FirstOrDefault()
+                                Return window <> 0
+                            End Function), "no emulator window in the panel")
+        Return window
+    End Function
+
+    ''' <summary>"x,y,width,height" of an X window within its parent.</summary>
+    Protected Shared Function Geometry(ByVal window As Integer) As String
+        Dim xwininfo As Process = Process.Start(New ProcessStartInfo("xwininfo", "-id " & window) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim lines As String() = xwininfo.StandardOutput.ReadToEnd().Split(ChrW(10))
+        Return String.Join(",", lines.Where(Function(l) l.Contains("Relative upper-left") OrElse l.Contains("Width:") OrElse l.Contains("Height:")).Select(Function(l) l.Split(":"c)(1).Trim()))
+    End Function
+
+    Protected Sub Click(ByVal button As String)
+        CType(Plugin.Controls(button), Button).PerformClick()
+    End Sub
+
+    Protected ReadOnly Property Panel As Panel
+        Get
+            Return Plugin.Controls.OfType(Of Panel)().Single()
+        End Get
+    End Property
+End Class

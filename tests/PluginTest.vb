@@ -114,6 +114,39 @@ Public MustInherit Class PluginTest
         Return String.Join(",", lines.Where(Function(l) l.Contains("Relative upper-left") OrElse l.Contains("Width:") OrElse l.Contains("Height:")).Select(Function(l) l.Split(":"c)(1).Trim()))
     End Function
 
+    ''' <summary>Opens the setup as the host does and runs steps on it once it shows.</summary>
+    Protected Function Setup(ByVal steps As Action(Of CFSetup)) As DialogResult
+        Dim failure As Exception = Nothing
+        Dim timer As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim form As CFSetup = Application.OpenForms.OfType(Of CFSetup)().FirstOrDefault(Function(f) f.Visible)
+                                   If form Is Nothing Then Return
+                                   timer.Stop()
+                                   Try
+                                       steps(form)
+                                   Catch ex As Exception
+                                       failure = ex
+                                       form.DialogResult = DialogResult.Abort
+                                   End Try
+                               End Sub
+        timer.Start()
+        Setup = Plugin.CF_pluginShowSetup()
+        If failure IsNot Nothing Then Throw New Exception("setup steps failed", failure)
+    End Function
+
+    ''' <summary>Clicks the setup control named; answers are the dialogs it opens.</summary>
+    Protected Shared Sub Press(ByVal form As Control, ByVal name As String, ParamArray answers() As String)
+        Answer(answers)
+        Dim control As Control = form.Controls.Find(name, True).Single()
+        If TypeOf control Is RadioButton Then CType(control, RadioButton).PerformClick() Else CType(control, Button).PerformClick()
+    End Sub
+
+    Protected Shared Function Shown(ByVal form As Control, ByVal name As String) As String
+        Dim control As Control = form.Controls.Find(name, True).Single()
+        If TypeOf control Is RadioButton Then Return CType(control, RadioButton).Checked.ToString()
+        Return control.Text
+    End Function
+
     Protected Sub Click(ByVal button As String)
         CType(Plugin.Controls(button), Button).PerformClick()
     End Sub

@@ -304,9 +304,10 @@ Public Class PPCEmulator
         Catch ex As Exception
             isFullscreen = False
         End Try
+        ' The panel takes its skin bounds again before DISPLAYSIZE is applied to it.
+        isPanelSet = False
         CF_localskinsetup()
 
-        isPanelSet = False
         Try
             PPC_SET_DEPATH = pluginConfig.readPluginField("/APPCONFIG/DEPATH").Trim
             PPC_SET_COLDBOOT = pluginConfig.readPluginField("/APPCONFIG/COLDBOOT").Trim

@@ -18,6 +18,8 @@ Public MustInherit Class PluginTest
 
     Protected Sub New()
         Directory.SetCurrentDirectory(RunFolder)
+        ' The plugin as the host loads it, for the tests that call its classes.
+        Reflection.Assembly.LoadFrom("plugins/PPCEmulator/CFPPCEmulator.dll")
         ' The plugin keeps its state under Application.StartupPath, which under vstest is the test
         ' host's folder: its plugins folder is made a link to the run folder's.
         Dim link As String = Path.Combine(Application.StartupPath, "plugins")
@@ -31,14 +33,19 @@ Public MustInherit Class PluginTest
     Private Sub Cleanup()
         For Each emulator As Process In Emulators()
             emulator.Kill()
-            emulator.WaitForExit()
+            emulator.WaitForExit(5000)
         Next
         File.Delete(StateFile)
         CFDialog.Asked.Clear()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Host?.Dispose()
+        If Plugin IsNot Nothing Then
+            ' Closed as the host closes it, so the emulator's exit asks nothing.
+            Plugin.CF_pluginClose()
+            Stopped()
+            Host.Dispose()
+        End If
         Cleanup()
         File.WriteAllText(ConfigFile, mConfig)
     End Sub
@@ -109,29 +116,34 @@ Public MustInherit Class PluginTest
 
     ''' <summary>"x,y,width,height" of an X window within its parent.</summary>
     Protected Shared Function Geometry(ByVal window As Integer) As String
+        ' xwininfo asks for a click when given no window.
+        If window = 0 Then Return ""
         Dim xwininfo As Process = Process.Start(New ProcessStartInfo("xwininfo", "-id " & window) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim lines As String() = xwininfo.StandardOutput.ReadToEnd().Split(ChrW(10))
         Return String.Join(",", lines.Where(Function(l) l.Contains("Relative upper-left") OrElse l.Contains("Width:") OrElse l.Contains("Height:")).Select(Function(l) l.Split(":"c)(1).Trim()))
     End Function
 
-    ''' <summary>Opens the setup as the host does and runs steps on it once it shows.</summary>
-    Protected Function Setup(ByVal steps As Action(Of CFSetup)) As DialogResult
+    ''' <summary>Opens the setup as the host does (or by open) and runs steps on it once it shows.</summary>
+    Protected Function Setup(ByVal steps As Action(Of CFSetup), Optional ByVal open As Action = Nothing) As DialogResult
         Dim failure As Exception = Nothing
+        Dim shown As CFSetup = Nothing
         Dim timer As New Windows.Forms.Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
-                                   Dim form As CFSetup = Application.OpenForms.OfType(Of CFSetup)().FirstOrDefault(Function(f) f.Visible)
-                                   If form Is Nothing Then Return
+                                   shown = Application.OpenForms.OfType(Of CFSetup)().FirstOrDefault(Function(f) f.Visible)
+                                   If shown Is Nothing Then Return
                                    timer.Stop()
                                    Try
-                                       steps(form)
+                                       steps(shown)
                                    Catch ex As Exception
                                        failure = ex
-                                       form.DialogResult = DialogResult.Abort
+                                       shown.DialogResult = DialogResult.Abort
                                    End Try
                                End Sub
         timer.Start()
-        Setup = Plugin.CF_pluginShowSetup()
+        If open Is Nothing Then Plugin.CF_pluginShowSetup() Else open()
+        timer.Dispose()
         If failure IsNot Nothing Then Throw New Exception("setup steps failed", failure)
+        Return shown.DialogResult
     End Function
 
     ''' <summary>Clicks the setup control named; answers are the dialogs it opens.</summary>
@@ -145,6 +157,11 @@ Public MustInherit Class PluginTest
         Dim control As Control = form.Controls.Find(name, True).Single()
         If TypeOf control Is RadioButton Then Return CType(control, RadioButton).Checked.ToString()
         Return control.Text
+    End Function
+
+    ''' <summary>Waits until the emulator has exited and the plugin has seen it go.</summary>
+    Protected Function Stopped() As Boolean
+        Return WaitFor(Function() Emulators().Length = 0 AndAlso Not CType(Plugin, CF_PPC_Emulator.PPCEmulator.PPCEmulator).PpcIsRunning)
     End Function
 
     Protected Sub Click(ByVal button As String)

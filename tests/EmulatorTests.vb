@@ -1,0 +1,141 @@
+Imports System.IO
+
+Public Class EmulatorTests
+    Inherits PluginTest
+
+    Private Shared Function CommandLine(ByVal emulator As Process) As String
+        Return File.ReadAllText("/proc/" & emulator.Id & "/cmdline").Replace(ChrW(0), " ")
+    End Function
+
+    Private Function ShowAndEmbed() As Integer
+        Plugin.CF_pluginShow()
+        Return EmbeddedWindow()
+    End Function
+
+    <Fact>
+    Public Sub RunOnStartupStartsTheEmulatorAtOnceAndParksItsWindowOffScreen()
+        StartHost("RUNONSTARTUP=True")
+        Assert.True(WaitFor(Function() Geometry(New CF_PPC_Emulator.API().FindWindow(Nothing, Title)).StartsWith("-806,-535,800,480")))
+        Assert.False(Plugin.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub EachMissingFileOrFolderAsksAndOffersTheSetupUntilAllAreThere()
+        Dim folder As String = Path.GetFullPath("missing")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        StartHost("DEPATH=" & folder & "/DeviceEmulator", "COLDBOOT=" & folder & "/boot.bin", "SHAREDFOLDER=" & folder & "/shared")
+        Answer("Yes")
+        Setup(Sub(form)
+                  Directory.CreateDirectory(folder)
+                  File.Copy("DeviceEmulator", folder & "/DeviceEmulator")
+                  Press(form, "OK", "Yes", "No")
+              End Sub, AddressOf Plugin.CF_pluginShow)
+        Assert.True(Asked("PPCEMULATOR/MSG1") And Asked("PPCEMULATOR/MSG2"))
+        File.WriteAllText(folder & "/boot.bin", "image")
+        Plugin.Visible = False
+        Answer("No")
+        Plugin.CF_pluginShow()
+        Assert.True(Asked("PPCEMULATOR/MSG3"))
+        Assert.Empty(Emulators())
+        Directory.CreateDirectory(folder & "/shared")
+        Plugin.Visible = False
+        Plugin.CF_pluginShow()
+        EmbeddedWindow()
+    End Sub
+
+    <Fact>
+    Public Sub CloseWithSaveWritesTheStateAndTheNextStartRestoresIt()
+        StartHost()
+        ShowAndEmbed()
+        Answer("Yes", "Yes")
+        Click("CLOSE")
+        Assert.True(Stopped())
+        Assert.Contains("vmname=" & Title, File.ReadAllText(StateFile))
+        Plugin.Visible = False
+        Dim window As Integer = ShowAndEmbed()
+        Assert.EndsWith("DeviceEmulator /nosecurityprompt /s " & Path.Combine(Application.StartupPath, StateFile) & " ", CommandLine(Emulators().Single()))
+        Assert.Equal(Title, New CF_PPC_Emulator.API().GetWindowText(window))
+        Assert.False(Asked("PPCEMULATOR/MSG5"))
+    End Sub
+
+    <Fact>
+    Public Sub CloseWithoutSaveKillsTheEmulator()
+        StartHost()
+        ShowAndEmbed()
+        Answer("Yes", "No")
+        Click("CLOSE")
+        Assert.True(Stopped())
+        Assert.False(File.Exists(StateFile))
+        Assert.False(Asked("PPCEMULATOR/MSG5"))
+    End Sub
+
+    <Fact>
+    Public Sub RestartBringsANewEmulator()
+        StartHost()
+        ShowAndEmbed()
+        Dim first As Integer = Emulators().Single().Id
+        Answer("Yes", "No")
+        Click("RESTART")
+        Assert.True(WaitFor(Function() Emulators().Any(Function(p) p.Id <> first)))
+        EmbeddedWindow()
+        Assert.True(Asked("PPCEMULATOR/MSG6"))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmulatorThatExitsByItselfAsksToStartAgain()
+        StartHost()
+        ShowAndEmbed()
+        Dim first As Process = Emulators().Single()
+        Answer("Yes")
+        first.Kill()
+        Assert.True(WaitFor(Function() Emulators().Any(Function(p) p.Id <> first.Id)))
+        EmbeddedWindow()
+        Assert.True(Asked("PPCEMULATOR/MSG5"))
+    End Sub
+
+    <Fact>
+    Public Sub TheKeyboardTypesTheEnteredTextIntoTheEmulator()
+        StartHost()
+        ShowAndEmbed()
+        Answer("No")
+        Click("OSK")
+        Answer("Hello 42")
+        Click("OSK")
+        Answer("Yes", "Yes")
+        Click("CLOSE")
+        Assert.True(Stopped())
+        Assert.Contains("typed=Hello 42" & vbLf, File.ReadAllText(StateFile))
+    End Sub
+
+    <Fact>
+    Public Sub TheHostClosingSavesTheStateWhenSaveOnShutdownIsOn()
+        StartHost("SAVEONSHUTDOWN=True")
+        ShowAndEmbed()
+        Host.Close()
+        Assert.True(Stopped())
+        Assert.True(File.Exists(StateFile))
+    End Sub
+
+    <Fact>
+    Public Sub TheGpsCheckLaunchesOnNmeaDataAndAsksWhenThePortIsSilent()
+        StartHost("SERIAL0=COM1", "SERIALCHECK0=True")
+        Using receiver As Process = Process.Start("socat", "pty,link=COM1,raw,echo=0 ""EXEC:sleep 30""")
+            Assert.True(WaitFor(Function() File.Exists("COM1")))
+            Answer("No")
+            Plugin.CF_pluginShow()
+            Assert.True(WaitFor(Function() Asked("PPCEMULATOR/MSG4")))
+            Threading.Thread.Sleep(1500)
+            Assert.Empty(Emulators())
+            receiver.Kill()
+        End Using
+        Using receiver As Process = Process.Start("socat", "pty,link=COM1,raw,echo=0 ""EXEC:yes $GPGGA""")
+            Assert.True(WaitFor(Function() File.Exists("COM1")))
+            Plugin.Visible = False
+            Plugin.CF_pluginShow()
+            Assert.True(WaitFor(Function() Emulators().Length = 1))
+            Assert.Contains(" /u0 COM1", CommandLine(Emulators().Single()))
+            EmbeddedWindow()
+            receiver.Kill()
+        End Using
+    End Sub
+End Class

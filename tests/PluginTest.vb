@@ -23,7 +23,7 @@ Public MustInherit Class PluginTest
         ' The plugin keeps its state under Application.StartupPath, which under vstest is the test
         ' host's folder: its plugins folder is made a link to the run folder's.
         Dim link As String = Path.Combine(Application.StartupPath, "plugins")
-        If Not Directory.Exists(link) Then Process.Start("ln", "-sfn """ & Path.GetFullPath("plugins") & """ """ & link & """").WaitForExit()
+        Process.Start("ln", "-sfn """ & Path.GetFullPath("plugins") & """ """ & link & """").WaitForExit()
         mConfig = File.ReadAllText(ConfigFile)
         Directory.CreateDirectory("shared")
         File.WriteAllText("boot.bin", "image")

@@ -25,6 +25,7 @@ Public MustInherit Class PluginTest
         Dim link As String = Path.Combine(Application.StartupPath, "plugins")
         Process.Start("ln", "-sfn """ & Path.GetFullPath("plugins") & """ """ & link & """").WaitForExit()
         mConfig = File.ReadAllText(ConfigFile)
+        File.Copy("../src/" & ConfigFile, ConfigFile, True)
         Directory.CreateDirectory("shared")
         File.WriteAllText("boot.bin", "image")
         Cleanup()

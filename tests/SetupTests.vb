@@ -23,6 +23,7 @@ Public Class SetupTests
     <Fact>
     Public Sub OkWritesTheConfigOnlyWhenTheOverwriteIsConfirmedAndThePluginReloads()
         StartHost()
+        IO.File.Copy("plugins/PPCEmulator/languages/English.xml", "plugins/PPCEmulator/languages/Test.xml", True)
         Dim original As String = IO.File.ReadAllText(ConfigFile)
         Assert.Equal(DialogResult.Cancel, Setup(Sub(form)
                                                     Press(form, "BUTTON1", "Declined")
@@ -32,11 +33,14 @@ Public Class SetupTests
         Assert.Equal(original, IO.File.ReadAllText(ConfigFile))
         Assert.Equal(DialogResult.OK, Setup(Sub(form)
                                                 Press(form, "BUTTON1", "Pocket & PC")
+                                                Press(form, "BUTTON3", "Test.xml")
                                                 Press(form, "BUTTON5ON")
                                                 Press(form, "OK", "Yes")
                                             End Sub))
         Assert.Equal("Pocket &amp; PC", ConfigValue("DISPLAYNAME"))
         Assert.Equal("True", ConfigValue("FULLSCREEN"))
+        Assert.Equal("Test", ConfigValue("APPLANG"))
+        IO.File.Delete("plugins/PPCEmulator/languages/Test.xml")
         Assert.Equal("Pocket & PC", Plugin.CF_pluginDisplayName)
         Assert.Equal(New Rectangle(0, 0, 800, 600), Plugin.Bounds)
     End Sub

@@ -319,7 +319,7 @@ Public Class PPCEmulator
             PPC_SET_SERIAL1 = pluginConfig.readPluginField("/APPCONFIG/SERIAL1").Trim
             PPC_SET_SERIAL2 = pluginConfig.readPluginField("/APPCONFIG/SERIAL2").Trim
             ' Boolean.Parse throws on anything but true or false. The catch then skips the size
-            ' setup below, leaving the previous width, height and panel bounds.
+            ' setup below, leaving the previous width and height and the skin panel bounds.
             PPC_SET_CHECK0 = Boolean.Parse(pluginConfig.readPluginField("/APPCONFIG/SERIALCHECK0").Trim)
             PPC_SET_CHECK1 = Boolean.Parse(pluginConfig.readPluginField("/APPCONFIG/SERIALCHECK1").Trim)
             PPC_SET_CHECK2 = Boolean.Parse(pluginConfig.readPluginField("/APPCONFIG/SERIALCHECK2").Trim)

@@ -20,26 +20,24 @@ Public Class EmulatorTests
     End Sub
 
     <Fact>
-    Public Sub EachMissingFileOrFolderAsksAndOffersTheSetupUntilAllAreThere()
-        Dim folder As String = Path.GetFullPath("missing")
-        If Directory.Exists(folder) Then Directory.Delete(folder, True)
-        StartHost("DEPATH=" & folder & "/DeviceEmulator", "COLDBOOT=" & folder & "/boot.bin", "SHAREDFOLDER=" & folder & "/shared")
-        Answer("Yes")
-        Setup(Sub(form)
-                  Directory.CreateDirectory(folder)
-                  File.Copy("DeviceEmulator", folder & "/DeviceEmulator")
-                  Press(form, "OK", "Yes", "No")
-              End Sub, AddressOf Plugin.CF_pluginShow)
-        Assert.True(Asked("PPCEMULATOR/MSG1") And Asked("PPCEMULATOR/MSG2"))
-        File.WriteAllText(folder & "/boot.bin", "image")
-        Plugin.Visible = False
-        Answer("No")
-        Plugin.CF_pluginShow()
-        Assert.True(Asked("PPCEMULATOR/MSG3"))
-        Assert.Empty(Emulators())
-        Directory.CreateDirectory(folder & "/shared")
-        Plugin.Visible = False
-        Plugin.CF_pluginShow()
+    Public Sub EachMissingFileOrFolderAsksAndOffersTheSetupWhereItIsChosen()
+        ' From the shipped settings, which name no emulator, cold-boot image or shared folder.
+        StartHost("DEPATH=", "COLDBOOT=", "SHAREDFOLDER=")
+        Dim rounds As String() = {"MSG1 BUTTON1 DeviceEmulator", "MSG2 BUTTON2 boot.bin", "MSG3 BUTTON3 shared"}
+        For round As Integer = 0 To 2
+            Dim field As String() = rounds(round).Split(" "c)
+            Plugin.Visible = False
+            Answer("Yes")
+            Setup(Sub(form)
+                      Press(form, "FORWARD")
+                      ' The chooser lists the current folder, the run folder, with full paths as values.
+                      Press(form, field(1), field(2))
+                      Assert.Equal(Path.GetFullPath(field(2)), Shown(form, field(1)))
+                      ' Overwrite; the next missing one's question is declined, and asked again next round.
+                      Press(form, "OK", If(round < 2, {"Yes", "No"}, {"Yes"}))
+                  End Sub, AddressOf Plugin.CF_pluginShow)
+            Assert.True(Asked("PPCEMULATOR/" & field(0)))
+        Next
         EmbeddedWindow()
     End Sub
 

@@ -38,6 +38,7 @@ Public MustInherit Class PluginTest
         Next
         File.Delete(StateFile)
         CFDialog.Asked.Clear()
+        CFDialog.ClearAnswers()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

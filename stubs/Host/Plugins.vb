@@ -90,9 +90,10 @@ Namespace centrafuse.Plugins
             valueText = dlg.ValueText
         End Function
 
-        ''' <summary>Chooses a file (files = True) or a folder, starting where current lies.</summary>
+        ''' <summary>Chooses a file (files = True) or a folder, starting where current lies, or in the current folder when current is empty.</summary>
         Public Function CF_systemDisplayDialog(ByVal dialog As CF_Dialogs, ByVal text As String, ByVal current As String, ByRef value As String, ByRef valueText As String, ByVal files As Boolean, ByVal ParamArray options() As Boolean) As DialogResult
-            Return CF_systemDisplayDialog(dialog, text, Path.GetDirectoryName(current.Replace("\", "/")), current, value, valueText, files, options)
+            Dim folder As String = If(String.IsNullOrEmpty(current), Directory.GetCurrentDirectory(), Path.GetDirectoryName(current.Replace("\", "/")))
+            Return CF_systemDisplayDialog(dialog, text, folder, current, value, valueText, files, options)
         End Function
 
         ''' <summary>Chooses a file (files = True) or a folder inside the folder given.</summary>
@@ -149,6 +150,13 @@ Namespace centrafuse.Plugins
         Public Shared Sub QueueAnswer(ByVal result As DialogResult, Optional ByVal typedOrChosen As String = Nothing)
             SyncLock mAnswers
                 mAnswers.Enqueue(Tuple.Create(result, typedOrChosen))
+            End SyncLock
+        End Sub
+
+        ''' <summary>Drops the answers that no dialog took.</summary>
+        Public Shared Sub ClearAnswers()
+            SyncLock mAnswers
+                mAnswers.Clear()
             End SyncLock
         End Sub
 

@@ -9,6 +9,7 @@
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <unistd.h>
 
 #define WM_CHAR 0x102
 #define WM_COMMAND 0x111
@@ -139,6 +140,13 @@ int main(int argc, char **argv)
     if (!(d = XOpenDisplay(NULL))) {
         fprintf(stderr, "DeviceEmulator: cannot open the display\n");
         return 1;
+    }
+    /* X gives a new client the slot, and so the window id, of the emulator that exited before; a
+     * new Windows window gets a new handle, which the plugin relies on. Ids are skipped by the pid
+     * (XNoOp's sync handler readies the next id). */
+    for (i = getpid() & 0xffff; i > 0; i--) {
+        XAllocID(d);
+        XNoOp(d);
     }
     w = XCreateSimpleWindow(d, DefaultRootWindow(d), 0, 0, width, height, 0, BlackPixel(d, 0), WhitePixel(d, 0));
     XStoreName(d, w, settings[VMNAME]);

@@ -72,11 +72,17 @@ Public Class EmulatorTests
         StartHost()
         ShowAndEmbed()
         Dim first As Integer = Emulators().Single().Id
-        Answer("Yes", "No")
+        ' Restart with save; the "No" answers MSG5, should it be asked.
+        Answer("Yes", "Yes", "No")
         Click("RESTART")
         Assert.True(WaitFor(Function() Emulators().Any(Function(p) p.Id <> first)))
+        Dim restarted As Process = Emulators().Single()
+        Assert.EndsWith("DeviceEmulator /nosecurityprompt /s " & Path.Combine(Application.StartupPath, StateFile) & " ", CommandLine(restarted))
         EmbeddedWindow()
         Assert.True(Asked("PPCEMULATOR/MSG6"))
+        ' Past the save-state check thread's 5 s wait, the restarted emulator still runs.
+        Assert.False(WaitFor(Function() Asked("PPCEMULATOR/MSG5"), 7))
+        Assert.Equal(restarted.Id, Emulators().Single().Id)
     End Sub
 
     <Fact>

@@ -448,10 +448,12 @@ Public Class PPCEmulator
 
         Dim CheckCount As Integer = 0
         ' Each pass waits 5 s and re-posts the command, for at most 6 passes (30 s). The loop ends
-        ' early once the exit handler sets PPC_HWND to 0 or procDE to Nothing, or when the process
-        ' stops responding, which forces CheckCount past 6.
+        ' early, before and after each wait, once PPC_HWND is no longer the window being shut down
+        ' (the exit handler sets it to 0, a restart finds a new one) or procDE is Nothing, or when
+        ' the process stops responding, which forces CheckCount past 6.
         While PPC_HWND2 = PPC_HWND And CheckCount < 6 And Not procDE Is Nothing
             Threading.Thread.Sleep(5000)
+            If PPC_HWND2 <> PPC_HWND Then Exit While
             API.PostMessage(PPC_HWND, API._WM.WM_COMMAND, 40001, 0)
             If Not procDE Is Nothing Then
                 If Not procDE.Responding Then CheckCount = 6

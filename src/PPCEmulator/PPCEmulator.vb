@@ -456,7 +456,12 @@ Public Class PPCEmulator
             If PPC_HWND2 <> PPC_HWND Then Exit While
             API.PostMessage(PPC_HWND, API._WM.WM_COMMAND, 40001, 0)
             If Not procDE Is Nothing Then
-                If Not procDE.Responding Then CheckCount = 6
+                ' The exit handler may clear and dispose procDE at any moment; a process that can
+                ' no longer be read has exited, and the loop ends once that handler has run.
+                Try
+                    If Not procDE.Responding Then CheckCount = 6
+                Catch
+                End Try
             End If
             CheckCount += 1
         End While
@@ -610,12 +615,13 @@ Public Class PPCEmulator
 
     ''' <summary>
     ''' Both disposal and exit land here. Setting procDE to Nothing also detaches its WithEvents
-    ''' handlers.
+    ''' handlers, so disposing the exited process afterwards does not land here again.
     ''' </summary>
     Private Sub procDE_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles procDE.Disposed, procDE.Exited
 
         PPC_HWND = 0
         procDE = Nothing
+        CType(sender, Process).Dispose()
         PPC_isEmbedded = False
         PPC_isCradled = False
         ' An exit not requested through PPC_SHUTDOWN asks the user whether to start again. A

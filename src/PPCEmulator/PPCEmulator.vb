@@ -217,6 +217,7 @@ Public Class PPCEmulator
             End If
 
             frmSetup.Close()
+            frmSetup.Dispose()
 
         Catch ex As Exception
             centrafuse.Plugins.CFTools.writeError(ex.Message, ex.StackTrace)

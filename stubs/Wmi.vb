@@ -5,6 +5,7 @@ Imports System.Net.NetworkInformation
 
 Namespace Global.System.Management
     Public Class ManagementObjectSearcher
+        Inherits ComponentModel.Component
         Private ReadOnly mQuery As String
 
         Public Sub New(ByVal query As String)
@@ -28,9 +29,15 @@ Namespace Global.System.Management
 
     Public Class ManagementObjectCollection
         Inherits List(Of ManagementObject)
+        Implements IDisposable
+
+        ' The answer is held in memory: there is nothing to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class ManagementObject
+        Inherits ComponentModel.Component
         Friend ReadOnly Properties As New Dictionary(Of String, Object)
 
         Default Public ReadOnly Property Item(ByVal name As String) As Object

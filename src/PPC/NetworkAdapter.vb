@@ -42,16 +42,20 @@ Public Class NetworkAdapter
     ''' </summary>
     Public Shared Function EnumNetworkAdapters() As ArrayList
         Dim ar As New ArrayList
-        Dim mos As New ManagementObjectSearcher("SELECT * FROM Win32_NetworkAdapterConfiguration")
-        Dim moc As ManagementObjectCollection = mos.Get()
-        For Each mo As ManagementObject In moc
-            If CType(mo("IPEnabled"), Boolean) Then
-                ' Colons are removed, so "00:1A:2B:3C:4D:5E" is stored as "001A2B3C4D5E"; callers
-                ' must pass MACs in that form.
-                Dim nao As New NaObject(mo("MacAddress").ToString().Replace(":", ""), CType(mo("Description"), String))
-                ar.Add(nao)
-            End If
-        Next
+        Using mos As New ManagementObjectSearcher("SELECT * FROM Win32_NetworkAdapterConfiguration")
+            Using moc As ManagementObjectCollection = mos.Get()
+                For Each mo As ManagementObject In moc
+                    Using mo
+                        If CType(mo("IPEnabled"), Boolean) Then
+                            ' Colons are removed, so "00:1A:2B:3C:4D:5E" is stored as "001A2B3C4D5E"; callers
+                            ' must pass MACs in that form.
+                            Dim nao As New NaObject(mo("MacAddress").ToString().Replace(":", ""), CType(mo("Description"), String))
+                            ar.Add(nao)
+                        End If
+                    End Using
+                Next
+            End Using
+        End Using
         Return ar
     End Function
 

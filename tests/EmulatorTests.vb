@@ -65,6 +65,11 @@ Public Class EmulatorTests
         Assert.True(Stopped())
         Assert.False(File.Exists(StateFile))
         Assert.False(Asked("PPCEMULATOR/MSG5"))
+        ' With no emulator set, as shipped, there is nothing to kill and closing goes through.
+        Configure("DEPATH=")
+        Plugin.CF_pluginUpdateLanguageSkin("English", "Onyx WS")
+        Answer("Yes", "No")
+        Click("CLOSE")
     End Sub
 
     <Fact>

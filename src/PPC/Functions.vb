@@ -7,6 +7,8 @@ Namespace PPC
 Public Class Functions
     Public Shared Function GetFilenameNoExt(ByVal Filepath As String) As String
         ' Only the last extension is stripped: "a.tar.gz" gives "a.tar".
+        ' An empty path, as for an emulator not yet set, gives an empty name.
+        If Filepath = "" Then Return ""
         Dim tfile As New FileInfo(Filepath)
         Return tfile.Name.Substring(0, tfile.Name.Length - tfile.Extension.Length)
     End Function

@@ -37,7 +37,7 @@ Public Class SerialPort
         Private bReady As Boolean
         Private msPort As String
         Private rs As Rs232
-        Public Event DatacheckComplte(ByVal Result As String, ByVal Port As String)
+        Public Event DataCheckComplete(ByVal Result As String, ByVal Port As String)
         Public Sub New(ByVal port As String)
             Me.msPort = port
             If (_instances Is Nothing) Then _instances = New ArrayList()
@@ -67,10 +67,10 @@ Public Class SerialPort
                 bReady = True
                 ' Raised on the background thread, so Windows Forms handlers must marshal to the
                 ' UI thread.
-                RaiseEvent DatacheckComplte("TRUE", msPort)
+                RaiseEvent DataCheckComplete("TRUE", msPort)
             Catch ex As Exception
                 bReady = True
-                RaiseEvent DatacheckComplte(ex.Message, msPort)
+                RaiseEvent DataCheckComplete(ex.Message, msPort)
             Finally
                 Try
                     rs.Close()
@@ -95,7 +95,7 @@ Public Class SerialPort
                 t.Start()
             Catch ex As Exception
                 bReady = True
-                RaiseEvent DatacheckComplte(ex.Message, msPort)
+                RaiseEvent DataCheckComplete(ex.Message, msPort)
             End Try
         End Sub
     End Class

@@ -561,17 +561,17 @@ Public Class PPCEmulator
         If (Not PPC_SET_SERIAL0.ToUpper = "DISABLED" And PPC_SET_CHECK0) Or (Not PPC_SET_SERIAL1.ToUpper = "DISABLED" And PPC_SET_CHECK1) Or (Not PPC_SET_SERIAL2.ToUpper = "DISABLED" And PPC_SET_CHECK2) Then
             If Not PPC_SET_SERIAL0.ToUpper = "DISABLED" And PPC_SET_CHECK0 Then
                 Dim CheckPort0 As New SerialDataCheck(PPC_SET_SERIAL0)
-                AddHandler CheckPort0.DatacheckComplte, AddressOf PPC_DATACHECK_COMPLETE
+                AddHandler CheckPort0.DataCheckComplete, AddressOf PPC_DATACHECK_COMPLETE
                 CheckPort0.StartDataCheck()
             End If
             If Not PPC_SET_SERIAL1.ToUpper = "DISABLED" And PPC_SET_CHECK1 Then
                 Dim CheckPort1 As New SerialDataCheck(PPC_SET_SERIAL1)
-                AddHandler CheckPort1.DatacheckComplte, AddressOf PPC_DATACHECK_COMPLETE
+                AddHandler CheckPort1.DataCheckComplete, AddressOf PPC_DATACHECK_COMPLETE
                 CheckPort1.StartDataCheck()
             End If
             If Not PPC_SET_SERIAL2.ToUpper = "DISABLED" And PPC_SET_CHECK2 Then
                 Dim CheckPort2 As New SerialDataCheck(PPC_SET_SERIAL2)
-                AddHandler CheckPort2.DatacheckComplte, AddressOf PPC_DATACHECK_COMPLETE
+                AddHandler CheckPort2.DataCheckComplete, AddressOf PPC_DATACHECK_COMPLETE
                 CheckPort2.StartDataCheck()
             End If
         Else

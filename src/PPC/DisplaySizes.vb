@@ -52,7 +52,7 @@ Public Class DisplaySizes
         Me.Width = Width
         Me.Height = Height
         ' For example, 240 and 320 give "240x320".
-        Me.Description = CStr(Width) & "x" & CStr(Height)
+        Me.Description = Width & "x" & Height
     End Sub
 
     Public Sub New(ByVal width As Integer, ByVal height As Integer, ByVal Description As String)
@@ -91,7 +91,7 @@ Public Class DisplaySizes
                     If .InnerText.Trim.Length > 0 Then
                         rSize.Description = .InnerText.Trim
                     Else
-                        rSize.Description = CStr(rSize.Width) & "x" & CStr(rSize.Height)
+                        rSize.Description = rSize.Width & "x" & rSize.Height
                     End If
 
                     ' An entry is dropped only when a size is -1 and its label is a single

@@ -66,7 +66,7 @@ Public Class PPCEmulator
         ' This parks the window fully off screen, keeping its size, until it is embedded. For an
         ' 800x480 setting it goes to (-806,-535). The +6 and +55 match the margins used in
         ' PPC_UPDATEWINDOW.
-        API.SetWindowPos(hwnd, API._HWND.HWND_NOTOPMOST, - (CInt(PPC_SET_WIDTH) + 6), - (CInt(PPC_SET_HEIGHT) + 55), 0, 0, API._SWP.SWP_NOSIZE)
+        API.SetWindowPos(hwnd, API._HWND.HWND_NOTOPMOST, - (PPC_SET_WIDTH + 6), - (PPC_SET_HEIGHT + 55), 0, 0, API._SWP.SWP_NOSIZE)
         PPC_HWND = hwnd
         PPC_isEmbedded = False
         ' This runs the visibility handler directly, so the window is embedded at once if the

@@ -124,7 +124,6 @@ Public Class API
     ''' background thread.
     ''' </summary>
     Public Function SearchWindow(ByVal ClassName As String, ByVal WindowName As String, ByVal SearchPriority As System.Threading.ThreadPriority) As Integer
-        Dim hwnd As Integer = 0
         ' The search thread reads these fields on every pass, so a later SearchWindow call
         ' also changes what a search already running looks for.
         moTmpClassName = ClassName
@@ -135,7 +134,7 @@ Public Class API
         searchThread.IsBackground = True
         searchThread.Priority = SearchPriority
         searchThread.Start()
-        Return hwnd
+        Return 0
     End Function
 
     ''' <summary>
